@@ -135,12 +135,11 @@ Public Class OdbcDataAccess
             ' starts with WITH or a comment is rejected. Lower-case "select" passes.
             If sqlselect.ToUpper.StartsWith("SELECT") = False Then Throw New Exception("Only SELECT queries can be run.")
 
-            ' The query runs on its own SqlClient connection built from the stored string, so the
-            ' open ODBC connection is only checked for, never used here, and the string must also
-            ' be accepted by the SQL Server client.
-            Using conn As New SqlClient.SqlConnection(_connectionString)
+            ' The query runs on its own ODBC connection built from the stored string, so the
+            ' open connection is only checked for, never used here.
+            Using conn As New OdbcConnection(_connectionString)
                 conn.Open()
-                Using da As New SqlClient.SqlDataAdapter(sqlselect, conn)
+                Using da As New OdbcDataAdapter(sqlselect, conn)
 
                     Dim dAnsw As New DataTable
                     ' Both zero means every row. Otherwise Fill skips iStartRecord rows and keeps
@@ -750,12 +749,11 @@ Public Class OdbcDataAccess
             ' but a SELECT with leading spaces passes.
             If sqlcommand.ToUpper.StartsWith("SELECT") Then Throw New Exception("SELECT queries are not allowed here.")
 
-            ' The command runs on a separate OleDb connection built from the stored string, so the
-            ' open ODBC connection is only checked for, and the string must also be accepted by
-            ' the OLE DB provider.
-            Using conn As New System.Data.OleDb.OleDbConnection(_connectionString)
+            ' The command runs on a separate ODBC connection built from the stored string, so the
+            ' open connection is only checked for.
+            Using conn As New OdbcConnection(_connectionString)
                 conn.Open()
-                Dim cmd As New System.Data.OleDb.OleDbCommand(sqlcommand, conn)
+                Dim cmd As New OdbcCommand(sqlcommand, conn)
 
                 ' ExecuteNonQuery returns the number of records affected by this SQL
                 Dim iAnswer As Integer = cmd.ExecuteNonQuery()
