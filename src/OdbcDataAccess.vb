@@ -222,9 +222,8 @@ Public Class OdbcDataAccess
                 For i As Integer = 0 To _dTable.Columns.Count - 1
                     If iColCtr = _dTable.Columns.Count - 1 Then
                         If removeLineFeeds = True Then
-                            ' Only this last heading is not trimmed before line feeds are
-                            ' replaced. Data values are never trimmed.
-                            headBuild.Append(_dTable.Columns(i).ColumnName.Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>"))
+                            ' Data values are never trimmed.
+                            headBuild.Append(_dTable.Columns(i).ColumnName.Trim.Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>"))
                         Else
                             headBuild.Append(_dTable.Columns(i).ColumnName.Trim)
                         End If
@@ -579,10 +578,7 @@ Public Class OdbcDataAccess
             For i = 0 To _dReader.FieldCount - 1
                 sOutStr = sOutStr & _dReader.GetValue(i).ToString & sDelim
             Next ' loop through the columns
-            ' Only one trailing character is removed, which strips the whole trailing delimiter
-            ' only when sDelim is one character long. With "||" a single "|" remains. With an
-            ' empty sDelim, the last character of the last value is removed.
-            If sOutStr.Length > 0 Then sOutStr = sOutStr.Remove(sOutStr.Length - 1)
+            If sOutStr.Length > 0 Then sOutStr = sOutStr.Remove(sOutStr.Length - sDelim.Length)
             Return sOutStr
         Catch ex As Exception
             _lastError = ex.Message
@@ -668,7 +664,7 @@ Public Class OdbcDataAccess
                 sOutStr = sOutStr & col.ColumnName & sDelim
             Next
 
-            If sOutStr.Length > 0 Then sOutStr = sOutStr.Remove(sOutStr.Length - 1)
+            If sOutStr.Length > 0 Then sOutStr = sOutStr.Remove(sOutStr.Length - sDelim.Length)
             Return sOutStr
         Catch ex As Exception
             _lastError = ex.Message
@@ -685,7 +681,7 @@ Public Class OdbcDataAccess
             For i = 0 To _dReader.FieldCount - 1
                 sOutStr = sOutStr & _dReader.GetName(i) & sDelim
             Next
-            If sOutStr.Length > 0 Then sOutStr = sOutStr.Remove(sOutStr.Length - 1)
+            If sOutStr.Length > 0 Then sOutStr = sOutStr.Remove(sOutStr.Length - sDelim.Length)
             Return sOutStr
         Catch ex As Exception
             _lastError = ex.Message
@@ -729,7 +725,7 @@ Public Class OdbcDataAccess
             For Each col As DataColumn In _dTable.Columns
                 sOutStr = sOutStr & _dTable.Rows(iRow).Item(col.ColumnName) & sDelim
             Next
-            If sOutStr.Length > 0 Then sOutStr = sOutStr.Remove(sOutStr.Length - 1)
+            If sOutStr.Length > 0 Then sOutStr = sOutStr.Remove(sOutStr.Length - sDelim.Length)
             Return sOutStr
         Catch ex As Exception
             _lastError = ex.Message

@@ -274,7 +274,7 @@ Public Class OledbDataAccess
                             If removeLineFeeds = True Then
                                 ' CRLF is replaced before CR and LF so that a pair becomes one
                                 ' <CRLF> marker instead of <CR><LF>.
-                                sbHeading.Append(._dTable.Columns(iCol).ColumnName.Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>"))
+                                sbHeading.Append(._dTable.Columns(iCol).ColumnName.Trim.Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>"))
                             Else
                                 sbHeading.Append(._dTable.Columns(iCol).ColumnName.Trim)
                             End If
@@ -653,10 +653,7 @@ Public Class OledbDataAccess
 
             'Remove the last trailing delim
             If sRowText.Length > 0 Then
-                ' One character is dropped from the end, which removes the whole delimiter only
-                ' when it is one character long. With three empty fields and a comma, ",,,"
-                ' becomes ",,".
-                sRowText = sRowText.Remove(sRowText.Length - 1)
+                sRowText = sRowText.Remove(sRowText.Length - sDelim.Length)
             End If
 
             Return sRowText
@@ -769,9 +766,7 @@ Public Class OledbDataAccess
 
             'Remove the last trailing delim
             If sReturn.Length > 0 Then
-                ' One character is dropped from the end. This removes the whole delimiter only
-                ' when it is a single character.
-                sReturn = sReturn.Remove(sReturn.Length - 1)
+                sReturn = sReturn.Remove(sReturn.Length - sDelim.Length)
             End If
 
             Return sReturn
@@ -799,7 +794,7 @@ Public Class OledbDataAccess
 
             'Remove the last trailing delim
             If sColNames.Length > 0 Then
-                sColNames = sColNames.Remove(sColNames.Length - 1)
+                sColNames = sColNames.Remove(sColNames.Length - sDelim.Length)
             End If
 
             Return sColNames
@@ -854,7 +849,7 @@ Public Class OledbDataAccess
 
             'Remove the last trailing delim from the variable
             If sReturn.Length > 0 Then
-                sReturn = sReturn.Remove(sReturn.Length - 1)
+                sReturn = sReturn.Remove(sReturn.Length - sDelim.Length)
             End If
             Return sReturn
 

@@ -194,7 +194,7 @@ Public Class SqlServerDataAccess
                     ' gets no trailing delimiter.
                     If iReset = Me._dTable.Columns.Count - 1 Then
                         If removeLineFeeds = True Then
-                            sHeadings.Append(Me._dTable.Columns(a).ColumnName.Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>"))
+                            sHeadings.Append(Me._dTable.Columns(a).ColumnName.Trim().Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>"))
                         Else
                             sHeadings.Append(Me._dTable.Columns(a).ColumnName.Trim())
                         End If
@@ -491,10 +491,6 @@ Public Class SqlServerDataAccess
         End Try
     End Function
 
-    ''' <summary>
-    ''' The trailing-delimiter trim removes one character. That drops the whole delimiter only when
-    ''' sDelim is a single character.
-    ''' </summary>
     Public Function GetRowDelimDr(Optional ByVal sDelim As String = ",") As String
         Try
             Dim sVal As String = ""
@@ -508,7 +504,7 @@ Public Class SqlServerDataAccess
             ' remove the last delimiter
             If sVal.Length > 0 Then
                 ' The length check covers zero fields, where Remove(-1) would throw.
-                sVal = sVal.Remove(sVal.Length - 1)
+                sVal = sVal.Remove(sVal.Length - sDelim.Length)
             End If
 
             Return sVal
@@ -587,7 +583,7 @@ Public Class SqlServerDataAccess
 
             ' remove the last delimiter
             If sVal.Length > 0 Then
-                sVal = sVal.Remove(sVal.Length - 1)
+                sVal = sVal.Remove(sVal.Length - sDelim.Length)
             End If
 
             Return sVal
@@ -610,7 +606,7 @@ Public Class SqlServerDataAccess
 
             ' remove the last delimiter
             If sVal.Length > 0 Then
-                sVal = sVal.Remove(sVal.Length - 1)
+                sVal = sVal.Remove(sVal.Length - sDelim.Length)
             End If
 
             Return sVal
@@ -656,7 +652,7 @@ Public Class SqlServerDataAccess
 
             ' remove the last delimiter
             If sVal.Length > 0 Then
-                sVal = sVal.Remove(sVal.Length - 1)
+                sVal = sVal.Remove(sVal.Length - sDelim.Length)
             End If
 
             Return sVal
