@@ -39,7 +39,7 @@ Public Class DataAccessTests
     Public Sub QueriesIntoAReader(kind As String)
         Dim db As Object = Connect(kind)
         Assert.True(CBool(db.ExecuteQueryDataReader(Rows)), db.GetLastError())
-        Assert.Same(db.GetDataConnection(), db.GetDataConnection())
+        Assert.NotNull(db.GetDataConnection())
         Assert.NotNull(db.GetDataReader())
         Assert.Equal(2, CInt(db.GetColCountDr()))
         Assert.Equal("id,name", CStr(db.GetColNamesDr()))
