@@ -82,8 +82,9 @@ Public Class OdbcDataAccess
                 Throw New Exception("No database connection string set.")
             End If
 
-            ' A new connection object replaces _conn on every call. The previous one is not closed
-            ' here.
+            ' A new connection object replaces _conn on every call. The previous one is closed
+            ' first.
+            If _conn IsNot Nothing Then _conn.Close()
             _conn = New OdbcConnection()
             _conn.ConnectionString = _connectionString
             _conn.Open()
@@ -173,6 +174,15 @@ Public Class OdbcDataAccess
 
     End Function
 
+    ''' <summary>
+    ''' With doubleQuotes set, a value that holds the delimiter is written in double quotes, with
+    ''' its own double quotes doubled, so it stays one field. Other values are written as they are.
+    ''' </summary>
+    Private Function QuoteIfDelimited(sValue As String, delim As String, doubleQuotes As Boolean) As String
+        If doubleQuotes AndAlso delim <> "" AndAlso sValue.Contains(delim) Then Return """" & sValue.Replace("""", """""") & """"
+        Return sValue
+    End Function
+
     Public Overloads Function ExportRecordsToDelimFileDt(outputFile As String, _
                                                          Optional delim As String = ",", _
                                                          Optional replace As Boolean = False, _
@@ -223,17 +233,17 @@ Public Class OdbcDataAccess
                     If iColCtr = _dTable.Columns.Count - 1 Then
                         If removeLineFeeds = True Then
                             ' Data values are never trimmed.
-                            headBuild.Append(_dTable.Columns(i).ColumnName.Trim.Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>"))
+                            headBuild.Append(QuoteIfDelimited(_dTable.Columns(i).ColumnName.Trim.Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>"), delim, doubleQuotes))
                         Else
-                            headBuild.Append(_dTable.Columns(i).ColumnName.Trim)
+                            headBuild.Append(QuoteIfDelimited(_dTable.Columns(i).ColumnName.Trim, delim, doubleQuotes))
                         End If
 
 
                     Else
                         If removeLineFeeds = True Then
-                            headBuild.Append(_dTable.Columns(i).ColumnName.Trim.Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>") & spaceDelim & delim)
+                            headBuild.Append(QuoteIfDelimited(_dTable.Columns(i).ColumnName.Trim.Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>"), delim, doubleQuotes) & spaceDelim & delim)
                         Else
-                            headBuild.Append(_dTable.Columns(i).ColumnName.Trim & spaceDelim & delim)
+                            headBuild.Append(QuoteIfDelimited(_dTable.Columns(i).ColumnName.Trim, delim, doubleQuotes) & spaceDelim & delim)
                         End If
                     End If
                     iColCtr += 1
@@ -252,15 +262,15 @@ Public Class OdbcDataAccess
                             ' CRLF is replaced before the lone CR and LF, so a Windows line break
                             ' becomes one token. For example, "a" & vbCrLf & "b" is written as
                             ' "a<CRLF>b", not "a<CR><LF>b".
-                            recordBuild.Append(drow.Item(i).ToString.Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>"))
+                            recordBuild.Append(QuoteIfDelimited(drow.Item(i).ToString.Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>"), delim, doubleQuotes))
                         Else
-                            recordBuild.Append(drow.Item(i).ToString)
+                            recordBuild.Append(QuoteIfDelimited(drow.Item(i).ToString, delim, doubleQuotes))
                         End If
                     Else
                         If removeLineFeeds = True Then
-                            recordBuild.Append(drow.Item(i).ToString.Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>") & spaceDelim & delim)
+                            recordBuild.Append(QuoteIfDelimited(drow.Item(i).ToString.Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>"), delim, doubleQuotes) & spaceDelim & delim)
                         Else
-                            recordBuild.Append(drow.Item(i).ToString & spaceDelim & delim)
+                            recordBuild.Append(QuoteIfDelimited(drow.Item(i).ToString, delim, doubleQuotes) & spaceDelim & delim)
                         End If
                     End If
                     iColCtr += 1 ' increment the column counter
@@ -332,17 +342,17 @@ Public Class OdbcDataAccess
                 For i As Integer = 0 To _dReader.FieldCount - 1
                     If iColCtr = _dReader.FieldCount - 1 Then
                         If removeLineFeeds = True Then
-                            headBuild.Append(_dReader.GetName(i).Trim.Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>"))
+                            headBuild.Append(QuoteIfDelimited(_dReader.GetName(i).Trim.Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>"), delim, doubleQuotes))
                         Else
-                            headBuild.Append(_dReader.GetName(i).Trim)
+                            headBuild.Append(QuoteIfDelimited(_dReader.GetName(i).Trim, delim, doubleQuotes))
                         End If
 
 
                     Else
                         If removeLineFeeds = True Then
-                            headBuild.Append(_dReader.GetName(i).Trim.Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>") & spaceDelim & delim)
+                            headBuild.Append(QuoteIfDelimited(_dReader.GetName(i).Trim.Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>"), delim, doubleQuotes) & spaceDelim & delim)
                         Else
-                            headBuild.Append(_dReader.GetName(i).Trim & spaceDelim & delim)
+                            headBuild.Append(QuoteIfDelimited(_dReader.GetName(i).Trim, delim, doubleQuotes) & spaceDelim & delim)
                         End If
                     End If
                     iColCtr += 1
@@ -359,15 +369,15 @@ Public Class OdbcDataAccess
                 For i As Integer = 0 To _dReader.FieldCount - 1
                     If iColCtr = _dReader.FieldCount - 1 Then ' last column there is no comma
                         If removeLineFeeds = True Then
-                            recordBuild.Append(_dReader.GetValue(i).ToString.Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>"))
+                            recordBuild.Append(QuoteIfDelimited(_dReader.GetValue(i).ToString.Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>"), delim, doubleQuotes))
                         Else
-                            recordBuild.Append(_dReader.GetValue(i).ToString)
+                            recordBuild.Append(QuoteIfDelimited(_dReader.GetValue(i).ToString, delim, doubleQuotes))
                         End If
                     Else
                         If removeLineFeeds = True Then
-                            recordBuild.Append(_dReader.GetValue(i).ToString.Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>") & spaceDelim & delim)
+                            recordBuild.Append(QuoteIfDelimited(_dReader.GetValue(i).ToString.Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>"), delim, doubleQuotes) & spaceDelim & delim)
                         Else
-                            recordBuild.Append(_dReader.GetValue(i).ToString & spaceDelim & delim)
+                            recordBuild.Append(QuoteIfDelimited(_dReader.GetValue(i).ToString, delim, doubleQuotes) & spaceDelim & delim)
                         End If
                     End If
                     iColCtr += 1 ' increment the column counter
@@ -467,7 +477,8 @@ Public Class OdbcDataAccess
             _cmd = _conn.CreateCommand()
             _cmd.CommandText = sqlselect
             ' The reader stays open on _conn until CloseDataReader is called. Starting another
-            ' query overwrites _dReader without closing the previous one.
+            ' query closes the previous one first.
+            If _dReader IsNot Nothing Then _dReader.Close()
             _dReader = _cmd.ExecuteReader
 
             Return True
@@ -641,7 +652,10 @@ Public Class OdbcDataAccess
 
             _lastError = ""
             'find the position of the column in the reader
-            i = CUInt(GetColPosByNameDr(sColName.Trim))
+            Dim iPos As Integer = GetColPosByNameDr(sColName.Trim)
+            ' A missing name keeps the lookup's not-found message in _lastError.
+            If iPos < 0 Then Return "**ERROR"
+            i = CUInt(iPos)
 
             sOutStr = _dReader.GetValue(CInt(i)).ToString
 

@@ -114,7 +114,9 @@ Public Class OledbDataAccess
                 Throw New System.Exception("No database connection string set.")
             End If
 
-            'Create a new connection instance to the database from the connection string
+            'Close the previous connection, then create a new connection instance to the database
+            'from the connection string
+            If Me._conn IsNot Nothing Then Me._conn.Close()
             Me._conn = New OleDb.OleDbConnection()
 
             'Now open the connection.
@@ -214,6 +216,13 @@ Public Class OledbDataAccess
         End Try
     End Function
 
+    'With doubleQuotes set, a value that holds the delimiter is written in double quotes, with
+    'its own double quotes doubled, so it stays one field. Other values are written as they are.
+    Private Function QuoteIfDelimited(ByVal sValue As String, ByVal delim As String, ByVal doubleQuotes As Boolean) As String
+        If doubleQuotes AndAlso delim <> "" AndAlso sValue.Contains(delim) Then Return """" & sValue.Replace("""", """""") & """"
+        Return sValue
+    End Function
+
     Public Function ExportRecordsToDelimFileDt(ByVal outputFile As String, Optional ByVal delim As String = ",", _
                                                Optional ByVal replace As Boolean = False, _
                                                Optional ByVal removeLineFeeds As Boolean = True, _
@@ -274,17 +283,17 @@ Public Class OledbDataAccess
                             If removeLineFeeds = True Then
                                 ' CRLF is replaced before CR and LF so that a pair becomes one
                                 ' <CRLF> marker instead of <CR><LF>.
-                                sbHeading.Append(._dTable.Columns(iCol).ColumnName.Trim.Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>"))
+                                sbHeading.Append(QuoteIfDelimited(._dTable.Columns(iCol).ColumnName.Trim.Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>"), delim, doubleQuotes))
                             Else
-                                sbHeading.Append(._dTable.Columns(iCol).ColumnName.Trim)
+                                sbHeading.Append(QuoteIfDelimited(._dTable.Columns(iCol).ColumnName.Trim, delim, doubleQuotes))
                             End If
                         Else
                             'Not the last item, so add a delim after the column name
                             'Write to the file.
                             If removeLineFeeds = True Then
-                                sbHeading.Append(._dTable.Columns(iCol).ColumnName.Trim.Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>") & sSpaceBeforeDelim & delim)
+                                sbHeading.Append(QuoteIfDelimited(._dTable.Columns(iCol).ColumnName.Trim.Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>"), delim, doubleQuotes) & sSpaceBeforeDelim & delim)
                             Else
-                                sbHeading.Append(._dTable.Columns(iCol).ColumnName.Trim & sSpaceBeforeDelim & delim)
+                                sbHeading.Append(QuoteIfDelimited(._dTable.Columns(iCol).ColumnName.Trim, delim, doubleQuotes) & sSpaceBeforeDelim & delim)
                             End If
                         End If
 
@@ -300,17 +309,17 @@ Public Class OledbDataAccess
                         If i = ._dTable.Columns.Count - 1 Then
                             'Last item
                             If removeLineFeeds = True Then
-                                sbData.Append(dr(iCol).ToString.Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>"))
+                                sbData.Append(QuoteIfDelimited(dr(iCol).ToString.Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>"), delim, doubleQuotes))
                             Else
-                                sbData.Append(dr(iCol).ToString)
+                                sbData.Append(QuoteIfDelimited(dr(iCol).ToString, delim, doubleQuotes))
                             End If
                         Else
                             'Not the last item, so add a delim after the column name
                             'Write to the file.
                             If removeLineFeeds = True Then
-                                sbData.Append(dr(iCol).ToString.Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>") & sSpaceBeforeDelim & delim)
+                                sbData.Append(QuoteIfDelimited(dr(iCol).ToString.Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>"), delim, doubleQuotes) & sSpaceBeforeDelim & delim)
                             Else
-                                sbData.Append(dr(iCol).ToString & sSpaceBeforeDelim & delim)
+                                sbData.Append(QuoteIfDelimited(dr(iCol).ToString, delim, doubleQuotes) & sSpaceBeforeDelim & delim)
                             End If
                         End If
                         i += 1
@@ -394,17 +403,17 @@ Public Class OledbDataAccess
                         If i = ._dReader.FieldCount - 1 Then
                             'Last item
                             If removeLineFeeds = True Then
-                                sbHeading.Append(._dReader.GetName(iCol).Trim.Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>"))
+                                sbHeading.Append(QuoteIfDelimited(._dReader.GetName(iCol).Trim.Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>"), delim, doubleQuotes))
                             Else
-                                sbHeading.Append(._dReader.GetName(iCol).Trim)
+                                sbHeading.Append(QuoteIfDelimited(._dReader.GetName(iCol).Trim, delim, doubleQuotes))
                             End If
                         Else
                             'Not the last item, so add a delim after the column name
                             'Write to the file.
                             If removeLineFeeds = True Then
-                                sbHeading.Append(._dReader.GetName(iCol).Trim.Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>") & sSpaceBeforeDelim & delim)
+                                sbHeading.Append(QuoteIfDelimited(._dReader.GetName(iCol).Trim.Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>"), delim, doubleQuotes) & sSpaceBeforeDelim & delim)
                             Else
-                                sbHeading.Append(._dReader.GetName(iCol).Trim & sSpaceBeforeDelim & delim)
+                                sbHeading.Append(QuoteIfDelimited(._dReader.GetName(iCol).Trim, delim, doubleQuotes) & sSpaceBeforeDelim & delim)
                             End If
                         End If
 
@@ -421,17 +430,17 @@ Public Class OledbDataAccess
                         If i = ._dReader.FieldCount - 1 Then
                             'Last item
                             If removeLineFeeds = True Then
-                                sbData.Append(._dReader.GetValue(iCol).ToString.Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>"))
+                                sbData.Append(QuoteIfDelimited(._dReader.GetValue(iCol).ToString.Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>"), delim, doubleQuotes))
                             Else
-                                sbData.Append(._dReader.GetValue(iCol).ToString)
+                                sbData.Append(QuoteIfDelimited(._dReader.GetValue(iCol).ToString, delim, doubleQuotes))
                             End If
                         Else
                             'Not the last item, so add a delim after the column name
                             'Write to the file.
                             If removeLineFeeds = True Then
-                                sbData.Append(._dReader.GetValue(iCol).ToString.Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>") & sSpaceBeforeDelim & delim)
+                                sbData.Append(QuoteIfDelimited(._dReader.GetValue(iCol).ToString.Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>"), delim, doubleQuotes) & sSpaceBeforeDelim & delim)
                             Else
-                                sbData.Append(._dReader.GetValue(iCol).ToString & sSpaceBeforeDelim & delim)
+                                sbData.Append(QuoteIfDelimited(._dReader.GetValue(iCol).ToString, delim, doubleQuotes) & sSpaceBeforeDelim & delim)
                             End If
                         End If
                         i += 1
@@ -540,9 +549,11 @@ Public Class OledbDataAccess
                 Throw New System.Exception("Only SELECT queries can be run.")
             End If
 
-            'Execute the SQL and store the data reader in the current connection.
+            'Execute the SQL and store the data reader in the current connection, closing the
+            'previous reader first.
             Me._cmd = Me._conn.CreateCommand()
             Me._cmd.CommandText = sqlselect
+            If Me._dReader IsNot Nothing Then Me._dReader.Close()
             Me._dReader = Me._cmd.ExecuteReader()
 
             Return True
@@ -736,8 +747,10 @@ Public Class OledbDataAccess
             'Clean up the last error
             Me._lastError = ""
 
-            'Get the column positional value
-            Dim iCol As UInteger = GetColPosByNameDr(sColName.Trim)
+            'Get the column positional value. A missing name keeps the lookup's not-found message.
+            Dim iPos As Integer = GetColPosByNameDr(sColName.Trim)
+            If iPos < 0 Then Return "**ERROR"
+            Dim iCol As UInteger = iPos
 
             'Get the col value
             sReturn = Me._dReader.GetValue(iCol).ToString

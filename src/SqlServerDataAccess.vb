@@ -56,6 +56,8 @@ Public Class SqlServerDataAccess
 
             If Me._connectionString.Trim() = "" Then Throw New Exception("No database connection string set.")
 
+            ' The previous connection, if any, is closed before it is replaced.
+            If Me._conn IsNot Nothing Then Me._conn.Close()
             Me._conn = New SqlConnection()
             Me._conn.ConnectionString = Me._connectionString
             Me._conn.Open()
@@ -145,6 +147,14 @@ Public Class SqlServerDataAccess
         End Try
     End Function
     ''' <summary>
+    ''' With doubleQuotes set, a value that holds the delimiter is written in double quotes, with
+    ''' its own double quotes doubled, so it stays one field. Other values are written as they are.
+    ''' </summary>
+    Private Function QuoteIfDelimited(ByVal sValue As String, ByVal delim As String, ByVal doubleQuotes As Boolean) As String
+        If doubleQuotes AndAlso delim <> "" AndAlso sValue.Contains(delim) Then Return """" & sValue.Replace("""", """""") & """"
+        Return sValue
+    End Function
+    ''' <summary>
     ''' Writes _dTable as text: one line per row, columns joined by spaceBeforeDelimString &amp;
     ''' delim, with no delimiter after the last column. Example with defaults: "Id ,Name" then "1
     ''' ,Bob".
@@ -194,16 +204,16 @@ Public Class SqlServerDataAccess
                     ' gets no trailing delimiter.
                     If iReset = Me._dTable.Columns.Count - 1 Then
                         If removeLineFeeds = True Then
-                            sHeadings.Append(Me._dTable.Columns(a).ColumnName.Trim().Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>"))
+                            sHeadings.Append(QuoteIfDelimited(Me._dTable.Columns(a).ColumnName.Trim().Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>"), delim, doubleQuotes))
                         Else
-                            sHeadings.Append(Me._dTable.Columns(a).ColumnName.Trim())
+                            sHeadings.Append(QuoteIfDelimited(Me._dTable.Columns(a).ColumnName.Trim(), delim, doubleQuotes))
                         End If
 
                     Else
                         If removeLineFeeds = True Then
-                            sHeadings.Append(Me._dTable.Columns(a).ColumnName.Trim().Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>") & spaceBeforeDelimString & delim)
+                            sHeadings.Append(QuoteIfDelimited(Me._dTable.Columns(a).ColumnName.Trim().Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>"), delim, doubleQuotes) & spaceBeforeDelimString & delim)
                         Else
-                            sHeadings.Append(Me._dTable.Columns(a).ColumnName.Trim() & spaceBeforeDelimString & delim)
+                            sHeadings.Append(QuoteIfDelimited(Me._dTable.Columns(a).ColumnName.Trim(), delim, doubleQuotes) & spaceBeforeDelimString & delim)
                         End If
                     End If
 
@@ -220,9 +230,9 @@ Public Class SqlServerDataAccess
                     iReset = 0
                     For b = 0 To Me._dTable.Columns.Count - 1
                         If iReset = Me._dTable.Columns.Count - 1 Then
-                            sRows.Append(dr(b).ToString().Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>"))
+                            sRows.Append(QuoteIfDelimited(dr(b).ToString().Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>"), delim, doubleQuotes))
                         Else
-                            sRows.Append(dr(b).ToString().Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>") & spaceBeforeDelimString & delim)
+                            sRows.Append(QuoteIfDelimited(dr(b).ToString().Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>"), delim, doubleQuotes) & spaceBeforeDelimString & delim)
                         End If
                         iReset += 1
                     Next
@@ -233,9 +243,9 @@ Public Class SqlServerDataAccess
                     iReset = 0
                     For b = 0 To Me._dTable.Columns.Count - 1
                         If iReset = Me._dTable.Columns.Count - 1 Then
-                            sRows.Append(dr(b).ToString())
+                            sRows.Append(QuoteIfDelimited(dr(b).ToString(), delim, doubleQuotes))
                         Else
-                            sRows.Append(dr(b).ToString() & spaceBeforeDelimString & delim)
+                            sRows.Append(QuoteIfDelimited(dr(b).ToString(), delim, doubleQuotes) & spaceBeforeDelimString & delim)
                         End If
                         iReset += 1
                     Next
@@ -302,16 +312,16 @@ Public Class SqlServerDataAccess
                 For a = 0 To Me._dReader.FieldCount - 1
                     If iReset = Me._dReader.FieldCount - 1 Then
                         If removeLineFeeds = True Then
-                            fileHeadings.Append(Me._dReader.GetName(a).Trim().Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>"))
+                            fileHeadings.Append(QuoteIfDelimited(Me._dReader.GetName(a).Trim().Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>"), delim, doubleQuotes))
                         Else
-                            fileHeadings.Append(Me._dReader.GetName(a).Trim())
+                            fileHeadings.Append(QuoteIfDelimited(Me._dReader.GetName(a).Trim(), delim, doubleQuotes))
                         End If
 
                     Else
                         If removeLineFeeds = True Then
-                            fileHeadings.Append(Me._dReader.GetName(a).Trim().Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>") & spaceBeforeDelimString & delim)
+                            fileHeadings.Append(QuoteIfDelimited(Me._dReader.GetName(a).Trim().Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>"), delim, doubleQuotes) & spaceBeforeDelimString & delim)
                         Else
-                            fileHeadings.Append(Me._dReader.GetName(a).Trim() & spaceBeforeDelimString & delim)
+                            fileHeadings.Append(QuoteIfDelimited(Me._dReader.GetName(a).Trim(), delim, doubleQuotes) & spaceBeforeDelimString & delim)
                         End If
 
                     End If
@@ -329,16 +339,16 @@ Public Class SqlServerDataAccess
                 For b = 0 To Me._dReader.FieldCount - 1
                     If iReset = Me._dReader.FieldCount - 1 Then
                         If removeLineFeeds = True Then
-                            fileRows.Append(Me._dReader.GetValue(b).ToString().Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>"))
+                            fileRows.Append(QuoteIfDelimited(Me._dReader.GetValue(b).ToString().Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>"), delim, doubleQuotes))
                         Else
-                            fileRows.Append(Me._dReader.GetValue(b).ToString())
+                            fileRows.Append(QuoteIfDelimited(Me._dReader.GetValue(b).ToString(), delim, doubleQuotes))
                         End If
 
                     Else
                         If removeLineFeeds = True Then
-                            fileRows.Append(Me._dReader.GetValue(b).ToString().Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>") & spaceBeforeDelimString & delim)
+                            fileRows.Append(QuoteIfDelimited(Me._dReader.GetValue(b).ToString().Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>"), delim, doubleQuotes) & spaceBeforeDelimString & delim)
                         Else
-                            fileRows.Append(Me._dReader.GetValue(b).ToString() & spaceBeforeDelimString & delim)
+                            fileRows.Append(QuoteIfDelimited(Me._dReader.GetValue(b).ToString(), delim, doubleQuotes) & spaceBeforeDelimString & delim)
                         End If
                     End If
                     iReset += 1
@@ -416,10 +426,11 @@ Public Class SqlServerDataAccess
             If Me.IsConnected() = False Then Throw New Exception("Database connection not open.")
             If Not sqlselect.ToUpper().StartsWith("SELECT") Then Throw New Exception("Only SELECT queries can be run.")
 
-            ' Runs on _conn, the shared connection. Unless the connection string enables multiple
-            ' active result sets, a previous reader still open on _conn makes ExecuteReader fail.
+            ' Runs on _conn, the shared connection. A previous reader still open on _conn is closed
+            ' first, so that ExecuteReader does not fail on it.
             Me._cmd = Me._conn.CreateCommand()
             Me._cmd.CommandText = sqlselect
+            If Me._dReader IsNot Nothing Then Me._dReader.Close()
 
             Me._dReader = Me._cmd.ExecuteReader()
 
@@ -560,9 +571,11 @@ Public Class SqlServerDataAccess
             Dim sVal As String = ""
             Me._lastError = ""
 
-            ' When the name is not found the lookup returns -2. CUInt(-2) then throws, so a
-            ' missing name ends in the catch below and returns "**ERROR".
-            Dim iPos As UInteger = CUInt(Me.GetColPosByNameDr(sColName.Trim()))
+            ' When the name is not found the lookup returns -2, and "**ERROR" is returned with the
+            ' lookup's not-found message kept.
+            Dim iFound As Integer = Me.GetColPosByNameDr(sColName.Trim())
+            If iFound < 0 Then Return "**ERROR"
+            Dim iPos As UInteger = CUInt(iFound)
 
             sVal = Me._dReader.GetValue(CInt(iPos)).ToString()
 

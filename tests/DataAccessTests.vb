@@ -53,6 +53,10 @@ Public Class DataAccessTests
         Assert.Equal("cy", CStr(db.GetColValueByNameDr("name")))
         Assert.False(CBool(db.GetNextRowDr()))
         Assert.Equal("", CStr(db.GetLastError()))
+        ' A new reader query closes the one still open and starts from its first row.
+        Assert.True(CBool(db.ExecuteQueryDataReader(Rows)), db.GetLastError())
+        Assert.True(CBool(db.GetNextRowDr()))
+        Assert.Equal("1,ann", CStr(db.GetRowDelimDr()))
         Assert.True(CBool(db.CloseDataReader()))
     End Sub
 
@@ -71,6 +75,10 @@ Public Class DataAccessTests
         Assert.True(CBool(db.QueryAndExportRecordsToDelimFileDt(lineBreak, _file, ",", True, False, True, True, False)))
         Assert.Equal({"a", "b ,c", ""}, File.ReadAllLines(_file))
         Assert.Equal("1 rows were exported to delimited file " & _file, CStr(db.GetLastError()))
+
+        ' A heading or value that holds the delimiter is quoted, its own quotes doubled.
+        Assert.True(CBool(db.QueryAndExportRecordsToDelimFileDt("SELECT 'say ""hi"", ann' AS ""v,w"", 'c' AS x", _file, ",", True)))
+        Assert.Equal({"""v,w"" ,x", """say """"hi"""", ann"" ,c"}, File.ReadAllLines(_file))
         File.Delete(_file)
     End Sub
 
@@ -85,6 +93,9 @@ Public Class DataAccessTests
         Assert.True(CBool(db.ExportRecordsToDelimFileDr(_file)))
         Assert.Equal(2, CInt(db.GetLastExportCount()))
         Assert.Equal({"id;name", "1;ann", "2;bob", "3;cy", "2 ,bob", "3 ,cy"}, File.ReadAllLines(_file))
+
+        Assert.True(CBool(db.QueryAndExportRecordsToDelimFileDr("SELECT 'ann;bob' AS v, 'c' AS w", _file, ";", True, True, True, False)), db.GetLastError())
+        Assert.Equal({"v;w", """ann;bob"";c"}, File.ReadAllLines(_file))
         File.Delete(_file)
     End Sub
 
@@ -134,9 +145,6 @@ Public Class DataAccessTests
         Assert.Equal(-2, CInt(db.GetColPosByNameDr("nope")))
         Assert.Equal("nope was not found in the field list.", CStr(db.GetLastError()))
         Assert.Equal("**ERROR", CStr(db.GetColValueByNameDr("nope")))
-        ' A second reader on the open one: the ODBC driver has the whole result already, the others refuse.
-        Assert.Equal(kind = "odbc", CBool(db.ExecuteQueryDataReader(Rows)))
-        Assert.Equal(kind = "odbc", CStr(db.GetLastError()) = "")
     End Sub
 
     <Theory, InlineData("sqlserver"), InlineData("odbc"), InlineData("oledb")>
