@@ -648,16 +648,14 @@ Public Class OdbcDataAccess
     Public Function GetColValueByNameDr(sColName As String) As String
         Try
             Dim sOutStr As String = ""
-            Dim i As UInteger = 0
 
             _lastError = ""
             'find the position of the column in the reader
             Dim iPos As Integer = GetColPosByNameDr(sColName.Trim)
             ' A missing name keeps the lookup's not-found message in _lastError.
             If iPos < 0 Then Return "**ERROR"
-            i = CUInt(iPos)
 
-            sOutStr = _dReader.GetValue(CInt(i)).ToString
+            sOutStr = _dReader.GetValue(iPos).ToString
 
             Return sOutStr
 

@@ -750,10 +750,9 @@ Public Class OledbDataAccess
             'Get the column positional value. A missing name keeps the lookup's not-found message.
             Dim iPos As Integer = GetColPosByNameDr(sColName.Trim)
             If iPos < 0 Then Return "**ERROR"
-            Dim iCol As UInteger = iPos
 
             'Get the col value
-            sReturn = Me._dReader.GetValue(iCol).ToString
+            sReturn = Me._dReader.GetValue(iPos).ToString
 
             Return sReturn
 

@@ -573,11 +573,10 @@ Public Class SqlServerDataAccess
 
             ' When the name is not found the lookup returns -2, and "**ERROR" is returned with the
             ' lookup's not-found message kept.
-            Dim iFound As Integer = Me.GetColPosByNameDr(sColName.Trim())
-            If iFound < 0 Then Return "**ERROR"
-            Dim iPos As UInteger = CUInt(iFound)
+            Dim iPos As Integer = Me.GetColPosByNameDr(sColName.Trim())
+            If iPos < 0 Then Return "**ERROR"
 
-            sVal = Me._dReader.GetValue(CInt(iPos)).ToString()
+            sVal = Me._dReader.GetValue(iPos).ToString()
 
             Return sVal
         Catch ex As Exception
