@@ -194,8 +194,6 @@ Public Class OdbcDataAccess
         'for the delimiter
         Dim headBuild As New System.Text.StringBuilder
         Dim recordBuild As New System.Text.StringBuilder
-        Dim exportBuild As New System.Text.StringBuilder
-        Dim outLineS As String = ""
         Dim spaceDelim As String = ""
         Dim outputFileExists As Boolean = False
 
@@ -306,8 +304,6 @@ Public Class OdbcDataAccess
         'for the delimiter
         Dim headBuild As New System.Text.StringBuilder
         Dim recordBuild As New System.Text.StringBuilder
-        Dim exportBuild As New System.Text.StringBuilder
-        Dim outLineS As String = ""
         Dim spaceDelim As String = ""
         Dim iRecCount As Integer = 0
         Dim outputFileExists As Boolean = False
@@ -707,7 +703,6 @@ Public Class OdbcDataAccess
         ' If the dataFieldName is not found the function will return a -2
 
         Try
-            Dim sOutStr As String = ""
             Dim i As Integer = 0
             _lastError = ""
             For i = 0 To _dReader.FieldCount - 1

@@ -231,8 +231,6 @@ Public Class OledbDataAccess
                                                Optional ByVal outputHeadings As Boolean = True) As Boolean
         Dim sbHeading As StringBuilder = New StringBuilder
         Dim sbData As StringBuilder = New StringBuilder
-        Dim sbWork As StringBuilder = New StringBuilder
-        Dim sDelim As String = ""
         Dim sSpaceBeforeDelim As String = ""
         Dim bForceAppend As Boolean = False
 
@@ -354,8 +352,6 @@ Public Class OledbDataAccess
                                                Optional ByVal outputHeadings As Boolean = True) As Boolean
         Dim sbHeading As StringBuilder = New StringBuilder
         Dim sbData As StringBuilder = New StringBuilder
-        Dim sbWork As StringBuilder = New StringBuilder
-        Dim sDelim As String = ""
         Dim sSpaceBeforeDelim As String = ""
         Dim iCtr As Integer = 0
         Dim bForceAppend As Boolean = False
@@ -821,7 +817,6 @@ Public Class OledbDataAccess
     Public Function GetColPosByNameDr(ByVal sFieldName As String) As Integer
         Try
 
-            Dim sColName As String = ""
             Dim i As Integer = 0
 
             'Clean up the last error

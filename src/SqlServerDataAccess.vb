@@ -164,10 +164,8 @@ Public Class SqlServerDataAccess
 
         ' spaceBeforeDelim outputs a space or no space before the delimiter eg. hello^goodbye or hello ^goodbye
 
-        Dim sb As New System.Text.StringBuilder
         Dim sHeadings As New System.Text.StringBuilder
         Dim sRows As New System.Text.StringBuilder
-        Dim sRow As String = ""
         Dim spaceBeforeDelimString As String = ""
         Dim bFileExists As Boolean = False
         Try
@@ -272,10 +270,8 @@ Public Class SqlServerDataAccess
     ''' </summary>
     Public Function ExportRecordsToDelimFileDr(ByVal outputFile As String, Optional ByVal delim As String = ",", Optional ByVal replace As Boolean = False, Optional ByVal removeLineFeeds As Boolean = True, Optional ByVal doubleQuotes As Boolean = True, Optional ByVal spaceBeforeDelim As Boolean = True, Optional ByVal outputHeadings As Boolean = True) As Boolean
         ' Exports current query results to a delimited file.. returns True if the export succeeded
-        Dim sb As New System.Text.StringBuilder
         Dim fileHeadings As New System.Text.StringBuilder
         Dim fileRows As New System.Text.StringBuilder
-        Dim sRow As String = ""
         Dim spaceBeforeDelimString As String = ""
         Dim iRows As Integer = 0
         Dim bFileExists As Boolean = False
@@ -631,7 +627,6 @@ Public Class SqlServerDataAccess
     End Function
     Public Function GetColPosByNameDr(ByVal sFieldName As String) As Integer
         Try
-            Dim sVal As String = ""
             Dim a As Integer = 0
             Me._lastError = ""
 
