@@ -1,4 +1,4 @@
--- Stand-in for the IBM i host that OledbDataAccess's IBM i jobs call; no IBM i can be had here.
+-- Stand-in for the IBM i host that OledbDataAccess calls; no IBM i can be had here.
 -- qsys.qcmdexc records each CL command in qsys.cmdlog instead of running it, and library APPLIB
 -- holds the USERCHECK login check over applib.users. Loaded by postgres.sh; safe to load twice.
 CREATE SCHEMA IF NOT EXISTS qsys;

@@ -1,4 +1,5 @@
-' Jobs 1-6 of the design for each of the three classes, each on its host here.
+' Connecting, queries into a table and a reader, both exports and commands, for each of the three
+' classes on its host here.
 Public Class DataAccessTests
 
     Private ReadOnly _file As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString() & ".txt")

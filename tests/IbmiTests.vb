@@ -1,4 +1,4 @@
-' Jobs 7-9 of the design: OledbDataAccess's IBM i calls, on the IBM i stand-in in stubs/ibmi.sql.
+' OledbDataAccess's IBM i calls, on the IBM i stand-in in stubs/ibmi.sql.
 Public Class IbmiTests
 
     Private Shared Function Ibmi() As OledbDataAccess
