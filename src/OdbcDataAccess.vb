@@ -230,7 +230,7 @@ Public Class OdbcDataAccess
                 For i As Integer = 0 To _dTable.Columns.Count - 1
                     If iColCtr = _dTable.Columns.Count - 1 Then
                         If removeLineFeeds = True Then
-                            ' Data values are never trimmed.
+                            ' Headings are trimmed. Data values are never trimmed.
                             headBuild.Append(QuoteIfDelimited(_dTable.Columns(i).ColumnName.Trim.Replace(vbCrLf, "<CRLF>").Replace(vbCr, "<CR>").Replace(vbLf, "<LF>"), delim, doubleQuotes))
                         Else
                             headBuild.Append(QuoteIfDelimited(_dTable.Columns(i).ColumnName.Trim, delim, doubleQuotes))
