@@ -21,7 +21,7 @@ fi
 pg_lsclusters -h | while read -r version cluster _; do
   pg_ctlcluster "$version" "$cluster" status >/dev/null || pg_ctlcluster "$version" "$cluster" start
 done
-until runuser -u postgres -- pg_isready -q; do sleep 1; done
+for attempt in $(seq 60); do runuser -u postgres -- pg_isready -q && break; sleep 1; done
 
 as_postgres() { runuser -u postgres -- psql -v ON_ERROR_STOP=1 -tAc "$1"; }
 [ "$(as_postgres "SELECT 1 FROM pg_roles WHERE rolname = 'backend'")" = 1 ] ||
